@@ -399,6 +399,28 @@ Public Class DodgerGame
 
         s = "Загрузка частиц"
         DrawLoadingBar(75)
+        ' particles.ini holds the number of systems, then a name line and a sub-particle count per
+        ' system, then one value a line per sub-particle: the Particle fields in order (Pos X, Y,
+        ' Z, TexNum, Blend, Size, Time, TimeTotal, Vec X, Y, Z), the position jitter X, Y, Z and
+        ' the velocity jitter X, Y, Z.
+        FileOpen(1, Application.StartupPath & "\particles.ini", OpenMode.Input)
+        SSysNum = Val(LineInput(1))
+        For c = 1 To SSysNum
+            SSysName(c) = LineInput(1)
+            SSysSubNum(c) = Val(LineInput(1))
+            For j = 1 To SSysSubNum(c)
+                SavedSys(c, j).Pos = New Vector3(Val(LineInput(1)), Val(LineInput(1)), Val(LineInput(1)))
+                SavedSys(c, j).TexNum = Val(LineInput(1))
+                SavedSys(c, j).Blend = Val(LineInput(1))
+                SavedSys(c, j).Size = Val(LineInput(1))
+                SavedSys(c, j).Time = Val(LineInput(1))
+                SavedSys(c, j).TimeTotal = Val(LineInput(1))
+                SavedSys(c, j).Vec = New Vector3(Val(LineInput(1)), Val(LineInput(1)), Val(LineInput(1)))
+                SSysPosFactor(c, j) = New Vector3(Val(LineInput(1)), Val(LineInput(1)), Val(LineInput(1)))
+                SSysVecFactor(c, j) = New Vector3(Val(LineInput(1)), Val(LineInput(1)), Val(LineInput(1)))
+            Next
+        Next
+        FileClose(1)
         parTexts(1) = Microsoft.DirectX.Direct3D.TextureLoader.FromFile(device, Application.StartupPath & "\textures\exexplo01.dds")
         DrawLoadingBar(77)
         parTexts(2) = Microsoft.DirectX.Direct3D.TextureLoader.FromFile(device, Application.StartupPath & "\textures\exfireball03.dds")
@@ -476,6 +498,36 @@ Public Class DodgerGame
         Next
     End Sub
     ''' <summary>
+    ''' The device setup that has to be made again after every reset: the texture filters of
+    ''' sampler 0 and the lighting that the Configurer writes to video.cfg, and the fog that OnPaint
+    ''' switches on for the level.
+    ''' </summary>
+    Private Sub OnDeviceReset(ByVal sender As Object, ByVal e As EventArgs)
+        Dim dev As Microsoft.DirectX.Direct3D.Device = sender
+        ' video.cfg holds min filter, max filter, anti-aliasing and lighting. A filter letter that
+        ' is not one of the Configurer's leaves the device's default.
+        FileOpen(1, Application.StartupPath & "\video.cfg", OpenMode.Input)
+        Dim filters() As String = {LineInput(1), LineInput(1)}
+        LineInput(1)
+        dev.RenderState.Lighting = LineInput(1) = "y"
+        FileClose(1)
+        For j = 0 To 1
+            Dim f As Microsoft.DirectX.Direct3D.TextureFilter = Microsoft.DirectX.Direct3D.TextureFilter.None
+            If filters(j) = "a" Then f = Microsoft.DirectX.Direct3D.TextureFilter.Anisotropic
+            If filters(j) = "g" Then f = Microsoft.DirectX.Direct3D.TextureFilter.GaussianQuad
+            If filters(j) = "l" Then f = Microsoft.DirectX.Direct3D.TextureFilter.Linear
+            If filters(j) = "p" Then f = Microsoft.DirectX.Direct3D.TextureFilter.Point
+            If filters(j) = "q" Then f = Microsoft.DirectX.Direct3D.TextureFilter.PyramidalQuad
+            If f <> Microsoft.DirectX.Direct3D.TextureFilter.None And j = 0 Then dev.SamplerState(0).MinFilter = f
+            If f <> Microsoft.DirectX.Direct3D.TextureFilter.None And j = 1 Then dev.SamplerState(0).MagFilter = f
+        Next
+        ' The level fades into black fog from 30 units up to DrawLevel's 45-unit draw distance.
+        dev.RenderState.FogColor = Color.Black
+        dev.RenderState.FogTableMode = Microsoft.DirectX.Direct3D.FogMode.Linear
+        dev.RenderState.FogStart = 30
+        dev.RenderState.FogEnd = 44
+    End Sub
+    ''' <summary>
     ''' Copies every sub-particle of the saved system with this name into the live list at the given
     ''' point. If names repeat, the last match wins. If none matches, n stays 0 and the count for
     ''' slot 0 is used.
@@ -495,6 +547,109 @@ Public Class DodgerGame
             par(parNum).Pos.Y = par(parNum).Pos.Y + SSysPosFactor(n, j).Y * Utility.Rnd.NextDouble - SSysPosFactor(n, j).Y / 2
             par(parNum).Pos.Z = par(parNum).Pos.Z + SSysPosFactor(n, j).Z * Utility.Rnd.NextDouble - SSysPosFactor(n, j).Z / 2
         Next
+    End Sub
+    ''' <summary>
+    ''' Moves and ages the live particles, removes those whose Time has reached TimeTotal, sorts
+    ''' the rest by distance to the camera and draws them far to near, each facing the camera,
+    ''' scaled by Size and fading from Blend to 0 over its life.
+    ''' </summary>
+    Private Sub DrawParticles()
+        Dim i As Long = 1
+        Do While i <= parNum
+            par(i).Pos.X = par(i).Pos.X + par(i).Vec.X * TimeFactor
+            par(i).Pos.Y = par(i).Pos.Y + par(i).Vec.Y * TimeFactor
+            par(i).Pos.Z = par(i).Pos.Z + par(i).Vec.Z * TimeFactor
+            par(i).Time = par(i).Time + TimeFactor / FPSLimit
+            If par(i).Time >= par(i).TimeTotal Then
+                ' The last particle takes the free slot and is handled in this pass; the sort
+                ' below restores the order.
+                par(i) = par(parNum)
+                parNum = parNum - 1
+            Else
+                ' The scene is turned by ViewAxis1 about the player, and the eye sits at
+                ' (0, 2.5, 6) after that turn.
+                Dim rx As Single = par(i).Pos.X + CamX
+                Dim rz As Single = par(i).Pos.Z + CamY
+                Dim dx As Single = rx * Math.Cos(ViewAxis1) - rz * Math.Sin(ViewAxis1)
+                Dim dz As Single = rx * Math.Sin(ViewAxis1) + rz * Math.Cos(ViewAxis1) - 6
+                dist(i) = Math.Sqrt(dx * dx + (par(i).Pos.Y - 2.5) * (par(i).Pos.Y - 2.5) + dz * dz)
+                i = i + 1
+            End If
+        Loop
+        SortParticles(1, parNum)
+        spr.Begin(Microsoft.DirectX.Direct3D.SpriteFlags.AlphaBlend Or Microsoft.DirectX.Direct3D.SpriteFlags.ObjectSpace)
+        For i = parNum To 1 Step -1
+            ' RotationY(-ViewAxis1) undoes the camera turn for the sprite itself, so it faces the eye.
+            device.Transform.World = Microsoft.DirectX.Matrix.Scaling(par(i).Size, par(i).Size, par(i).Size) * Microsoft.DirectX.Matrix.RotationY(-ViewAxis1) * Microsoft.DirectX.Matrix.Translation(par(i).Pos.X + CamX, par(i).Pos.Y, par(i).Pos.Z + CamY) * Microsoft.DirectX.Matrix.RotationY(ViewAxis1) * Microsoft.DirectX.Matrix.RotationX(ViewAxis2)
+            spr.Draw(parTexts(par(i).TexNum), Rectangle.Empty, New Vector3(0, 0, 0), New Vector3(0, 0, 0), Color.FromArgb(255 * par(i).Blend * (1 - par(i).Time / par(i).TimeTotal), Color.White))
+        Next
+        spr.End()
+    End Sub
+    ''' <summary>
+    ''' After a tank explodes the screen flashes white: BlankTex over the whole window with alpha
+    ''' ScreenWhite, which falls 0.02 a frame to 0.
+    ''' </summary>
+    Private Sub DrawWhiteness()
+        If ScreenWhite <= 0 Then Exit Sub
+        spr.Begin(Microsoft.DirectX.Direct3D.SpriteFlags.AlphaBlend)
+        spr.Draw(BlankTex, New Rectangle(0, 0, Me.Width, Me.Height), New Vector3(0, 0, 1), New Vector3(0, 0, 1), Color.FromArgb(255 * ScreenWhite, Color.White))
+        spr.End()
+        ScreenWhite = Math.Max(0, ScreenWhite - 0.02)
+    End Sub
+    ''' <summary>
+    ''' While the tank moves, the track texture steps one of its 22 frames per frame, backwards
+    ''' when reversing, and a "TrackSmoke" system rises at the tank every TrackSmokeDelay seconds.
+    ''' </summary>
+    Private Sub UpdateTracks()
+        If Speed = 0 Then Exit Sub
+        curTrackTex = curTrackTex + Math.Sign(Speed)
+        If curTrackTex > 22 Then curTrackTex = 1
+        If curTrackTex < 1 Then curTrackTex = 22
+        If Utility.Timer(DirectXTimer.GetApplicationTime) - LastTrackSmoke > TrackSmokeDelay Then
+            CreateParticleSystem("TrackSmoke", -CamX, 0, -CamY)
+            LastTrackSmoke = Utility.Timer(DirectXTimer.GetApplicationTime)
+        End If
+    End Sub
+    ''' <summary>
+    ''' The opponent's muzzle flash, made as the player's shot makes it in UpdateInput.
+    ''' </summary>
+    Private Sub PartSys_ShellGun(ByVal x As Single, ByVal y As Single)
+        CreateParticleSystem("ShellGun", x, 0, y)
+    End Sub
+    ''' <summary>
+    ''' A shell or rocket hit at world point (x, y).
+    ''' </summary>
+    Private Sub PartSys_ShellGunHit(ByVal x As Single, ByVal y As Single)
+        CreateParticleSystem("ShellGunHit", x, 0, y)
+        PlayAt(sndExpl, sbfExpl, x, y)
+    End Sub
+    ''' <summary>
+    ''' A bullet hit at world point (x, y).
+    ''' </summary>
+    Private Sub PartSys_MinigunSparks(ByVal x As Single, ByVal y As Single)
+        CreateParticleSystem("MinigunSparks", x, 0, y)
+        PlayAt(sndSpark, sbfSpark, x, y)
+    End Sub
+    ''' <summary>
+    ''' A tank blown up at world point (x, y): the camera shakes for a second (see UpdateShaking)
+    ''' and the screen flashes white (see DrawWhiteness).
+    ''' </summary>
+    Private Sub PartSys_TankExplosion(ByVal x As Single, ByVal y As Single)
+        CreateParticleSystem("TankExplosion", x, 0, y)
+        PlayAt(sndExpl, sbfExpl, x, y)
+        Shaking = 35
+        ShakingInt = 2
+        ScreenWhite = 1
+    End Sub
+    ''' <summary>
+    ''' Plays a sound from its start, placed at the world point's offset from the player as the
+    ''' shooting code places sbfShot.
+    ''' </summary>
+    Private Sub PlayAt(ByVal snd As Microsoft.DirectX.DirectSound.SecondaryBuffer, ByVal sbf As Microsoft.DirectX.DirectSound.Buffer3D, ByVal x As Single, ByVal y As Single)
+        snd.Stop()
+        sbf.Position = New Microsoft.DirectX.Vector3(x + CamX, 1, y + CamY)
+        snd.SetCurrentPosition(0)
+        snd.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
     End Sub
     Dim LevelXSize, LevelYSize As Long
 
@@ -862,6 +1017,84 @@ Public Class DodgerGame
             device.Material = envmeshMaterials(i)
             device.SetTexture(0, envmeshTextures(i))
             envMesh.DrawSubset(i)
+        Next
+    End Sub
+    ''' <summary>
+    ''' Moves the shells, rockets and bullets and draws them, then the minigun cases and the debris.
+    ''' Nothing else moves them.
+    ''' </summary>
+    Private Sub DrawProjectiles()
+        MoveProjectiles(ShellX, ShellY, ShellDir, ShellOwner, ShellNum, ShellSpeed, ShellHideDist)
+        MoveProjectiles(RocketX, RocketY, RocketDir, RocketOwner, RocketNum, RocketSpeed, RocketHideDist)
+        MoveProjectiles(BulletX, BulletY, BulletDir, BulletOwner, BulletNum, BulletSpeed, BulletHideDist)
+        For i As Long = 1 To ShellNum
+            DrawAt(shellMesh, shellMats, shellTexts, ShellX(i), 1, ShellY(i), ShellDir(i), 0, 0)
+        Next
+        For i As Long = 1 To RocketNum
+            DrawAt(rocketMesh, rocketMats, rocketTexts, RocketX(i), 1, RocketY(i), RocketDir(i), 0, 0)
+        Next
+        For i As Long = 1 To BulletNum
+            If BulletOwner(i) Then
+                DrawAt(bulletEMesh, bulletEMats, bulletETexts, BulletX(i), 1, BulletY(i), BulletDir(i), 0, 0)
+            Else
+                DrawAt(bulletMesh, bulletMats, bulletTexts, BulletX(i), 1, BulletY(i), BulletDir(i), 0, 0)
+            End If
+        Next
+        FlyDebris(mgsX, mgsY, mgsZ, mgsDir, mgsDirX, mgsDirY, mgsDirZ, mgsYSpeed, mgsNum, mgsSpeed, mgsMesh, mgsMats, mgsTexts)
+        FlyDebris(tdsX, tdsY, tdsZ, tdsDir, tdsDirX, tdsDirY, tdsDirZ, tdsYSpeed, tdsNum, tdsSpeed, tdsMesh, tdsMats, tdsTexts)
+    End Sub
+    ''' <summary>
+    ''' Advances slots 1 to num speed units a frame along the heading Cos(-d - pi), Sin(-d - pi),
+    ''' the direction of the muzzle offset they were fired from. One farther than hideDist from
+    ''' the player is removed and the later slots move down.
+    ''' </summary>
+    Private Sub MoveProjectiles(ByVal x() As Single, ByVal y() As Single, ByVal d() As Single, ByVal owner() As Boolean, ByRef num As Long, ByVal speed As Single, ByVal hideDist As Single)
+        Dim i As Long = 1
+        Do While i <= num
+            x(i) = x(i) + Math.Cos(-d(i) - Math.PI) * speed * TimeFactor
+            y(i) = y(i) + Math.Sin(-d(i) - Math.PI) * speed * TimeFactor
+            If Math.Sqrt((x(i) + CamX) * (x(i) + CamX) + (y(i) + CamY) * (y(i) + CamY)) > hideDist Then
+                For j As Long = i To num - 1
+                    x(j) = x(j + 1)
+                    y(j) = y(j + 1)
+                    d(j) = d(j + 1)
+                    owner(j) = owner(j + 1)
+                Next
+                num = num - 1
+            Else
+                i = i + 1
+            End If
+        Loop
+    End Sub
+    ''' <summary>
+    ''' Cases and debris fly out along their Dir, rise with their YSpeed and fall under a gravity of
+    ''' 0.01 a frame until they rest on the ground at height 0, tumbling while in the air. z is
+    ''' the world Y, y the height.
+    ''' </summary>
+    Private Sub FlyDebris(ByVal x() As Single, ByVal y() As Single, ByVal z() As Single, ByVal d() As Single, ByVal dx() As Single, ByVal dy() As Single, ByVal dz() As Single, ByVal ySpeed() As Single, ByVal num As Long, ByVal speed As Single, ByVal mesh As Microsoft.DirectX.Direct3D.Mesh, ByVal mats() As Microsoft.DirectX.Direct3D.Material, ByVal texts() As Microsoft.DirectX.Direct3D.Texture)
+        For i As Long = 1 To num
+            If y(i) > 0 Then
+                x(i) = x(i) + Math.Cos(-d(i) - Math.PI) * speed * TimeFactor
+                z(i) = z(i) + Math.Sin(-d(i) - Math.PI) * speed * TimeFactor
+                y(i) = Math.Max(0, y(i) + ySpeed(i) * TimeFactor)
+                ySpeed(i) = ySpeed(i) - 0.01 * TimeFactor
+                dx(i) = dx(i) + 0.3 * TimeFactor
+                dy(i) = dy(i) + 0.2 * TimeFactor
+                dz(i) = dz(i) + 0.1 * TimeFactor
+            End If
+            DrawAt(mesh, mats, texts, x(i), y(i), z(i), d(i) + dy(i), dx(i), dz(i))
+        Next
+    End Sub
+    ''' <summary>
+    ''' Draws a mesh at world point (x, height, z) turned by yaw, pitch and roll, then placed about
+    ''' the player as DrawLevel places the blocks.
+    ''' </summary>
+    Private Sub DrawAt(ByVal mesh As Microsoft.DirectX.Direct3D.Mesh, ByVal mats() As Microsoft.DirectX.Direct3D.Material, ByVal texts() As Microsoft.DirectX.Direct3D.Texture, ByVal x As Single, ByVal height As Single, ByVal z As Single, ByVal yaw As Single, ByVal pitch As Single, ByVal roll As Single)
+        device.Transform.World = Microsoft.DirectX.Matrix.RotationYawPitchRoll(yaw, pitch, roll) * Microsoft.DirectX.Matrix.Translation(x + CamX, height, z + CamY) * Microsoft.DirectX.Matrix.RotationY(ViewAxis1) * Microsoft.DirectX.Matrix.RotationX(ViewAxis2)
+        For i = 0 To mats.GetLength(0) - 1
+            device.Material = mats(i)
+            device.SetTexture(0, texts(i))
+            mesh.DrawSubset(i)
         Next
     End Sub
     Dim Blown As Boolean = False

@@ -40,7 +40,6 @@ Namespace Microsoft.DirectX.Direct3D
     <Flags()> Public Enum SpriteFlags
         None = 0
         ObjectSpace = 4
-        Billboard = 8
         AlphaBlend = 16
     End Enum
 
@@ -61,7 +60,6 @@ Namespace Microsoft.DirectX.Direct3D
     End Enum
 
     Public Enum FogMode
-        None = 0
         Linear = 3
     End Enum
 
