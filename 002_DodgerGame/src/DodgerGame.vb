@@ -9,6 +9,7 @@ Public Class DodgerGame
 
     Public Sub New()
         MyBase.New()
+        InitializeComponent()
         ' Opaque and AllPaintingInWmPaint stop Windows Forms from erasing the background, so
         ' nothing paints over the Direct3D frame between presents.
         Me.SetStyle(Windows.Forms.ControlStyles.Opaque Or Windows.Forms.ControlStyles.AllPaintingInWmPaint, True)
@@ -242,6 +243,8 @@ Public Class DodgerGame
         Dim pres As New Microsoft.DirectX.Direct3D.PresentParameters
         FileOpen(1, Application.StartupPath & "\video.cfg", OpenMode.Input)
         s = LineInput(1)
+        s = LineInput(1)
+        s = LineInput(1)
         Dim fsq As Integer() = {1}
         FileClose(fsq)
         pres.Windowed = True
@@ -249,8 +252,8 @@ Public Class DodgerGame
         pres.AutoDepthStencilFormat = Microsoft.DirectX.Direct3D.DepthFormat.D16
         pres.EnableAutoDepthStencil = True
 
-        ' The first line of video.cfg is the multisample level as a number. Non-numeric text gives
-        ' 0, which means no multisampling.
+        ' The third line of video.cfg is the multisample level as a number, the sample count that
+        ' the Configurer writes. Non-numeric text gives 0, which means no multisampling.
         pres.MultiSample = Val(s)
         Dim adapter As Integer = Microsoft.DirectX.Direct3D.Manager.Adapters.Default.Adapter
         Dim flags As Microsoft.DirectX.Direct3D.CreateFlags = Microsoft.DirectX.Direct3D.CreateFlags.SoftwareVertexProcessing
@@ -826,6 +829,7 @@ Public Class DodgerGame
 
 
         If Stopped = False Then UpdateSpeed()
+        If Stopped = False Then CheckBounds()
         If Stopped = False And VA = True Then UpdateViewAxis()
         If Stopped = False Then UpdateCollisions()
         If Stopped = False Then UpdateTracks()
@@ -1381,7 +1385,7 @@ Public Class DodgerGame
 
         If Slowing And TimeFactor > 0.2 Then TimeFactor = TimeFactor - 0.025
         If (Slowing = False) And (TimeFactor < 1) Then TimeFactor = TimeFactor + 0.025
-        If (Slowing = False) And TimeFactor > 1 Then TimeFactor = TimeFactor + 0.025
+        If (Slowing = False) And TimeFactor > 1 Then TimeFactor = TimeFactor - 0.025
         LastSlowing = Slowing
     End Sub
     ''' <summary>
@@ -1478,7 +1482,7 @@ Public Class DodgerGame
                 CreateParticleSystem("ShellGun", -CamX + Math.Cos(Direction - turDir - Math.PI - 0.3) * 3.5, 0, -CamY + Math.Sin(Direction - turDir - Math.PI - 0.3) * 3.5)
             End If
         End If
-        If mb(2) = 10 Then
+        If mb(2) <> 0 Then
             If (Utility.Timer(DirectXTimer.GetApplicationTime) - RocketLastShot > RocketReloadTime / TimeFactor) And (LeftRockets > 0) Then
                 LeftRockets = LeftRockets - 1
                 sndMissile.Stop()
@@ -1636,6 +1640,7 @@ Public Class DodgerGame
                         ShellX(j) = ShellX(j + 1)
                         ShellY(j) = ShellY(j + 1)
                         ShellDir(j) = ShellDir(j + 1)
+                        ShellOwner(j) = ShellOwner(j + 1)
                     Next
                     ShellNum = ShellNum - 1
                 End If
@@ -1648,6 +1653,7 @@ Public Class DodgerGame
                         RocketX(j) = RocketX(j + 1)
                         RocketY(j) = RocketY(j + 1)
                         RocketDir(j) = RocketDir(j + 1)
+                        RocketOwner(j) = RocketOwner(j + 1)
                     Next
                     RocketNum = RocketNum - 1
                 End If
@@ -1661,7 +1667,7 @@ Public Class DodgerGame
 
                 EnemyHealth = EnemyHealth - MinigunWDamage(curMinigunW)
                 PartSys_MinigunSparks(BulletX(i), BulletY(i))
-                For j = i To 100
+                For j = i To BulletNum
 
                     BulletX(j) = BulletX(j + 1)
 
@@ -1675,7 +1681,7 @@ Public Class DodgerGame
                 MyHealth = MyHealth - MinigunWDamage(curEMinigunW)
 
                 PartSys_MinigunSparks(BulletX(i), BulletY(i))
-                For j = i To 100
+                For j = i To BulletNum
 
                     BulletX(j) = BulletX(j + 1)
 
@@ -1703,12 +1709,13 @@ Public Class DodgerGame
                     tdsDirZ(tdsNum) = 0
                     tdsYSpeed(tdsNum) = 0.1
                 Next
-                For j = i To 100
+                For j = i To ShellNum
 
                     ShellX(j) = ShellX(j + 1)
 
                     ShellY(j) = ShellY(j + 1)
                     ShellDir(j) = ShellDir(j + 1)
+                    ShellOwner(j) = ShellOwner(j + 1)
                 Next
                 ShellNum = ShellNum - 1
             End If
@@ -1726,12 +1733,13 @@ Public Class DodgerGame
                     tdsDirZ(tdsNum) = 0
                     tdsYSpeed(tdsNum) = 0.1
                 Next
-                For j = i To 100
+                For j = i To ShellNum
 
                     ShellX(j) = ShellX(j + 1)
 
                     ShellY(j) = ShellY(j + 1)
                     ShellDir(j) = ShellDir(j + 1)
+                    ShellOwner(j) = ShellOwner(j + 1)
                 Next
                 ShellNum = ShellNum - 1
             End If
@@ -1759,6 +1767,7 @@ Public Class DodgerGame
 
                     RocketY(j) = RocketY(j + 1)
                     RocketDir(j) = RocketDir(j + 1)
+                    RocketOwner(j) = RocketOwner(j + 1)
                 Next
                 RocketNum = RocketNum - 1
             End If
@@ -1783,6 +1792,7 @@ Public Class DodgerGame
 
                     RocketY(j) = RocketY(j + 1)
                     RocketDir(j) = RocketDir(j + 1)
+                    RocketOwner(j) = RocketOwner(j + 1)
                 Next
                 RocketNum = RocketNum - 1
             End If
