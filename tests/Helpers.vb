@@ -23,13 +23,21 @@ Friend Class Game
 
     ''' <summary>
     ''' Runs the game loop, calling script every 50 ms with the seconds since the start, until it
-    ''' returns True or limit seconds have passed.
+    ''' returns True or limit seconds have passed. hold, xdotool's words such as "mousedown 1",
+    ''' is done on the first tick and undone ("mouseup 1") 0.2 s before the loop stops, so that
+    ''' the game sees the release.
     ''' </summary>
-    Public Sub Run(ByVal script As Func(Of Double, Boolean), Optional ByVal limit As Double = 8)
+    Public Sub Run(ByVal script As Func(Of Double, Boolean), Optional ByVal hold As String = Nothing, Optional ByVal limit As Double = 8)
         Dim t As New Timer With {.Interval = 50}
         Dim clock As Stopwatch = Stopwatch.StartNew()
+        Dim stopAt As Double = -1
+        If hold IsNot Nothing Then Shell.Run("xdotool", hold)
         AddHandler t.Tick, Sub()
-                               If script(clock.Elapsed.TotalSeconds) OrElse clock.Elapsed.TotalSeconds > limit Then
+                               Dim now As Double = clock.Elapsed.TotalSeconds
+                               If stopAt < 0 AndAlso (script(now) OrElse now > limit) Then
+                                   stopAt = now
+                                   If hold IsNot Nothing Then Shell.Run("xdotool", hold.Replace("down", "up"))
+                               ElseIf stopAt >= 0 AndAlso now > stopAt + 0.2 Then
                                    t.Stop()
                                    Application.ExitThread()
                                End If
