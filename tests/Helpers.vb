@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' DodgerGame started as its Main starts it: New, Show, InitInput, InitializeGraphics, then the
 ''' loop of Application.Run. Private fields are read and set by reflection.

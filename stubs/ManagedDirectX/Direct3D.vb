@@ -1,7 +1,6 @@
 ' Stand-in for Managed DirectX 9 (Microsoft.DirectX.Direct3D). It draws nothing but text: Clear
 ' fills a back buffer of the window's client size, Font.DrawText writes into it with GDI+ and
 ' Present copies it onto the window. Meshes and sprites draw nothing; the states keep their values.
-Imports System.IO
 
 Namespace Microsoft.DirectX.Direct3D
 

@@ -1,6 +1,5 @@
 ' Stand-in for Managed DirectX 9 (Microsoft.DirectX.DirectSound). It plays nothing: a buffer
 ' reads its sample rate from the WAV file's header and keeps the values set on it.
-Imports System.IO
 
 Namespace Microsoft.DirectX.DirectSound
 
