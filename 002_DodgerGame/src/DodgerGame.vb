@@ -521,8 +521,8 @@ Public Class DodgerGame
             If filters(j) = "l" Then f = Microsoft.DirectX.Direct3D.TextureFilter.Linear
             If filters(j) = "p" Then f = Microsoft.DirectX.Direct3D.TextureFilter.Point
             If filters(j) = "q" Then f = Microsoft.DirectX.Direct3D.TextureFilter.PyramidalQuad
-            If f <> Microsoft.DirectX.Direct3D.TextureFilter.None And j = 0 Then dev.SamplerState(0).MinFilter = f
-            If f <> Microsoft.DirectX.Direct3D.TextureFilter.None And j = 1 Then dev.SamplerState(0).MagFilter = f
+            If f = Microsoft.DirectX.Direct3D.TextureFilter.None Then Continue For
+            If j = 0 Then dev.SamplerState(0).MinFilter = f Else dev.SamplerState(0).MagFilter = f
         Next
         ' The level fades into black fog from 30 units up to DrawLevel's 45-unit draw distance.
         dev.RenderState.FogColor = Color.Black
@@ -557,6 +557,8 @@ Public Class DodgerGame
     ''' scaled by Size and fading from Blend to 0 over its life.
     ''' </summary>
     Private Sub DrawParticles()
+        Dim cosView As Single = Math.Cos(ViewAxis1)
+        Dim sinView As Single = Math.Sin(ViewAxis1)
         Dim i As Long = 1
         Do While i <= parNum
             par(i).Pos.X = par(i).Pos.X + par(i).Vec.X * TimeFactor
@@ -573,8 +575,8 @@ Public Class DodgerGame
                 ' (0, 2.5, 6) after that turn.
                 Dim rx As Single = par(i).Pos.X + CamX
                 Dim rz As Single = par(i).Pos.Z + CamY
-                Dim dx As Single = rx * Math.Cos(ViewAxis1) - rz * Math.Sin(ViewAxis1)
-                Dim dz As Single = rx * Math.Sin(ViewAxis1) + rz * Math.Cos(ViewAxis1) - 6
+                Dim dx As Single = rx * cosView - rz * sinView
+                Dim dz As Single = rx * sinView + rz * cosView - 6
                 dist(i) = Math.Sqrt(dx * dx + (par(i).Pos.Y - 2.5) * (par(i).Pos.Y - 2.5) + dz * dz)
                 i = i + 1
             End If
