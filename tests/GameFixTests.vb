@@ -70,4 +70,21 @@ Public Class GameFixTests
         Assert.True(resumedAt > 0)
         Assert.InRange(Of Single)(g.Field("TimeFactor"), 0.95, 1.05)
     End Sub
+
+    <Fact>
+    Public Sub TheExplosionShakeFadesToZero()
+        Dim g As New Game
+        g.SetField("EnemyHealth", 0L)
+        Dim shook As Boolean = False, numbers As Boolean = True
+        ' The game ends itself three seconds after the explosion, so the loop stops before that.
+        g.Run(Function(t)
+                  shook = shook OrElse g.Field("Shaking") > 0
+                  numbers = numbers AndAlso Not Single.IsNaN(g.Field("ShakingInt"))
+                  Return shook AndAlso g.Field("Shaking") = 0
+              End Function, limit:=2)
+        Assert.True(shook)
+        Assert.True(numbers)
+        Assert.Equal(0L, g.Field("Shaking"))
+        Assert.Equal(0.0F, g.Field("ShakingInt"))
+    End Sub
 End Class

@@ -1344,8 +1344,8 @@ Public Class DodgerGame
     Private Sub UpdateShaking()
         device.Transform.View = Microsoft.DirectX.Matrix.LookAtLH(New Microsoft.DirectX.Vector3(0, 2.5, 6), New Microsoft.DirectX.Vector3(0, 1.5, 0), New Microsoft.DirectX.Vector3(0, 1, 0))
         If Shaking Then
-            Shaking -= 1
             ShakingInt -= ShakingInt / Shaking
+            Shaking -= 1
             device.Transform.View = Microsoft.DirectX.Matrix.LookAtLH(New Microsoft.DirectX.Vector3((Utility.Rnd.NextDouble - 0.5) * ShakingInt, 2.5 + (Utility.Rnd.NextDouble - 0.5) * ShakingInt, 6 + (Utility.Rnd.NextDouble - 0.5) * ShakingInt), New Microsoft.DirectX.Vector3(0, 1.5, 0), New Microsoft.DirectX.Vector3(0, 1, 0))
         End If
     End Sub
