@@ -133,4 +133,44 @@ Public Class GameTests
         ' The opponent is untouched, so the score is the player's health (0 or less) less 1000.
         Assert.True(CLng(File.ReadAllText(Path.Combine(folder, "win.dat"))) <= -1000)
     End Sub
+
+    <Fact>
+    Public Sub MouseAimsTheTurret()
+        Shell.Run("xdotool", "mousemove 300 300")
+        Dim g As New Game
+        Dim movedAt As Double = 0
+        g.Run(Function(t)
+                  If movedAt = 0 AndAlso t > 0.5 Then Shell.Run("xdotool", "mousemove_relative 200 0") : movedAt = t
+                  Return movedAt > 0 AndAlso t > movedAt + 1.2
+              End Function)
+        ' 200 px make one radian, and the turret steps 0.07 rad a frame to it.
+        Assert.InRange(Of Single)(g.Field("tgtTurDir"), 0.999, 1.001)
+        Assert.InRange(Of Single)(g.Field("turDir"), 1 - 0.071, 1 + 0.071)
+    End Sub
+
+    <Fact>
+    Public Sub ViewKeysToggleTheHudAndCameraFollowAndTurnTheView()
+        Dim g As New Game
+        Dim views As New List(Of Single)
+        ' With Num Lock on, keypad keys sent by keycode read as NumPad4 (83), NumPad5 (84) and
+        ' NumPad6 (85).
+        Shell.Run("numlockx", "on")
+        Try
+            g.Run(Function(t)
+                      ' Every half second the view is read, then the next keys are pressed.
+                      Dim steps() As String = {"h 84", "83", "85"}
+                      If t > 0.5 * (views.Count + 1) Then
+                          views.Add(g.Field("ViewAxis1"))
+                          If views.Count <= steps.Length Then Shell.Run("xdotool", "key " & steps(views.Count - 1))
+                      End If
+                      Return views.Count > steps.Length
+                  End Function)
+        Finally
+            Shell.Run("numlockx", "off")
+        End Try
+        Assert.False(g.Field("HUDActive"))
+        Assert.False(g.Field("VA"))
+        Assert.Equal(-0.03F, views(2) - views(1), 4)
+        Assert.Equal(0.03F, views(3) - views(2), 4)
+    End Sub
 End Class
