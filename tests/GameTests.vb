@@ -154,11 +154,11 @@ Public Class GameTests
         Dim views As New List(Of Single)
         ' With Num Lock on, keypad keys sent by keycode read as NumPad4 (83), NumPad5 (84) and
         ' NumPad6 (85).
+        Dim steps() As String = {"h 84", "83", "85"}
         Shell.Run("numlockx", "on")
         Try
             g.Run(Function(t)
                       ' Every half second the view is read, then the next keys are pressed.
-                      Dim steps() As String = {"h 84", "83", "85"}
                       If t > 0.5 * (views.Count + 1) Then
                           views.Add(g.Field("ViewAxis1"))
                           If views.Count <= steps.Length Then Shell.Run("xdotool", "key " & steps(views.Count - 1))
