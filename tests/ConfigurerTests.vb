@@ -11,9 +11,9 @@ Public Class ConfigurerTests
         File.WriteAllText(cfg, shipped)
     End Sub
 
-    ''' <summary>The selections Form1 shows for a video.cfg with these lines.</summary>
+    ''' <summary>The selections Form1 shows for a video.cfg with these lines, or with none.</summary>
     Private Function Opened(ByVal lines As String) As Object()
-        File.WriteAllText(cfg, lines)
+        If lines Is Nothing Then File.Delete(cfg) Else File.WriteAllText(cfg, lines)
         Using f As New Configurer.Form1
             f.Show()
             Dim lists() As Object = {f.Controls("ListBox1"), f.Controls("ListBox2"), f.Controls("ListBox3"), f.Controls("CheckBox1")}
@@ -33,6 +33,12 @@ Public Class ConfigurerTests
     <Fact>
     Public Sub OpenLeavesUnknownLettersAndEmptyLinesUnselected()
         Assert.Equal(New Object() {-1, -1, 2, False}, Opened("z" & vbLf & vbLf & "4" & vbLf & vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub OpenWithNoFileOrAShortFileLeavesWhatIsMissingUnselected()
+        Assert.Equal(New Object() {-1, -1, -1, False}, Opened(Nothing))
+        Assert.Equal(New Object() {3, 2, -1, False}, Opened("p" & vbLf & "l" & vbLf))
     End Sub
 
     <Fact>
