@@ -25,7 +25,7 @@ Public Class DodgerGame
     Private Const dir2axis = 1.6F
     Private FieldOfView As Single
     Dim lst As Microsoft.DirectX.Direct3D.Texture
-    Private spr As New Microsoft.DirectX.Direct3D.Sprite(device)
+    Private spr As Microsoft.DirectX.Direct3D.Sprite
 #Region "Particles"
     Const numBlocks As Byte = 15
     Dim ViewAxis1, ViewAxis2 As Single

@@ -194,7 +194,9 @@ Namespace Microsoft.DirectX.Direct3D
     End Class
 
     Public Class Sprite
+        ''' <summary>A sprite is made on a device, so there has to be one.</summary>
         Public Sub New(ByVal device As Device)
+            If device Is Nothing Then Throw New ArgumentNullException("device")
         End Sub
 
         Public Sub Begin(ByVal flags As SpriteFlags)
