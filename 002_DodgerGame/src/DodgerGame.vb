@@ -1882,14 +1882,14 @@ Public Class DodgerGame
     <System.STAThread()> _
     Public Shared Sub Main()
         ' Generic initialization
+        Dim f As Object = New DodgerGame
         Try
-            Dim f As Object = New DodgerGame
             f.Show()
             f.InitInput()
             f.InitializeGraphics()
             System.Windows.Forms.Application.Run(f)
         Finally
-            My.Forms.DodgerGame.Dispose()
+            f.Dispose()
         End Try
     End Sub
 
