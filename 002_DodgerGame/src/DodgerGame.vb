@@ -1489,7 +1489,7 @@ Public Class DodgerGame
                 LeftRockets = LeftRockets - 1
                 sndMissile.Stop()
                 sbfMissile.Position = New Microsoft.DirectX.Vector3(Math.Cos(turDir) * 2, 1, Math.Sin(turDir))
-                sndMinigun.SetCurrentPosition(0)
+                sndMissile.SetCurrentPosition(0)
                 sndMissile.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
                 RocketNum += 1
                 RocketX(RocketNum) = -CamX + Math.Cos(Direction - turDir - Math.PI) * 3.4
