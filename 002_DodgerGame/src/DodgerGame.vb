@@ -1220,6 +1220,7 @@ Public Class DodgerGame
             For i = 0 To rlhMats.GetLength(0) - 1
                 device.Material = rlhMats(i)
                 device.SetTexture(0, rlhTexts(i))
+                rlhMesh.DrawSubset(i)
             Next
         End If
         ' Weapon 1 means no minigun is drawn. IsMinigun adds the mghAngle spin to the head.
@@ -1268,6 +1269,7 @@ Public Class DodgerGame
             For i = 0 To rlhMats.GetLength(0) - 1
                 device.Material = rlhMats(i)
                 device.SetTexture(0, rlhTexts(i))
+                rlhMesh.DrawSubset(i)
             Next
         End If
         If curEMinigunW <> 1 Then
