@@ -46,6 +46,25 @@ Public Class GameFixTests
     End Sub
 
     <Fact>
+    Public Sub BulletHitAmongMoreThanAHundredShiftsEveryLaterBullet()
+        Dim g As New Game
+        g.SetField("oppShellLastShot", 1000000.0F)
+        g.SetField("oppBulletLastShot", 1000000.0F)
+        g.SetField("BulletSpeed", 0.0F)
+        ' Slot 1: the player's bullet in the opponent; slots 2 to 102: the opponent's own bullets
+        ' there, which do not hit it, each marked by its heading.
+        g.SetField("BulletNum", 102L)
+        Dim x() As Single = g.Field("BulletX"), y() As Single = g.Field("BulletY"), d() As Single = g.Field("BulletDir")
+        Dim owner() As Boolean = g.Field("BulletOwner")
+        For i = 1 To 102
+            x(i) = -g.Field("oppX") : y(i) = -g.Field("oppY") : d(i) = i : owner(i) = i > 1
+        Next
+        g.Run(Function(t) g.Field("BulletNum") < 102)
+        Assert.Equal(101L, CLng(g.Field("BulletNum")))
+        Assert.Equal(Enumerable.Range(2, 101).Select(Function(i) CSng(i)), d.Skip(1).Take(101))
+    End Sub
+
+    <Fact>
     Public Sub AfterAPauseTimeReturnsToNormalSpeed()
         Dim g As New Game
         ' NumPad1 reads as NumPad1 only with Num Lock on, which numlockx sets without a key press.
