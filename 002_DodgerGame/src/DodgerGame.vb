@@ -245,8 +245,7 @@ Public Class DodgerGame
         s = LineInput(1)
         s = LineInput(1)
         s = LineInput(1)
-        Dim fsq As Integer() = {1}
-        FileClose(fsq)
+        FileClose(1)
         pres.Windowed = True
         pres.SwapEffect = Microsoft.DirectX.Direct3D.SwapEffect.Discard
         pres.AutoDepthStencilFormat = Microsoft.DirectX.Direct3D.DepthFormat.D16
@@ -456,8 +455,7 @@ Public Class DodgerGame
         curEMainW = Val(s)
         s = LineInput(1)
         curEMinigunW = Val(s)
-        fsq = {1}
-        FileClose(fsq)
+        FileClose(1)
 
         ' weapon_m.ini holds a count, then a name line and a damage line per weapon. At most 100
         ' entries fit.
@@ -470,8 +468,7 @@ Public Class DodgerGame
             s = LineInput(1)
             MainWDamage(j) = Val(s)
         Next
-        fsq = {1}
-        FileClose(fsq)
+        FileClose(1)
 
         ' weapon_p.ini holds a count, then six lines per weapon. They are the name, "y" to spin
         ' the head and eject cases, damage, spread in radians, seconds between shots, and the
@@ -491,8 +488,7 @@ Public Class DodgerGame
             MinigunWSpeed(j) = Val(LineInput(1))
             MinigunWFolder(j) = LineInput(1)
         Next
-        fsq = {1}
-        FileClose(fsq)
+        FileClose(1)
         ReloadMinigun()
         For j = 1 To 22
             ' Str puts a leading space before positive numbers, so Trim is needed to get
@@ -715,8 +711,7 @@ Public Class DodgerGame
 
             Next x
         Next y
-        Dim h() As Integer = {1}
-        FileClose(h)
+        FileClose(1)
     End Sub
     ''' <summary>
     ''' Textures are loaded from the textures folder by file name only, whatever path the .x file
@@ -1569,8 +1564,7 @@ Public Class DodgerGame
             If Utility.Timer(DirectXTimer.GetApplicationTime) - WinTime > 3 Then
                 FileOpen(1, Application.StartupPath & "\win.dat", OpenMode.Output)
                 Print(1, Trim(Str(MyHealth - EnemyHealth)))
-                Dim h() As Integer = {1}
-                FileClose(h)
+                FileClose(1)
                 device.EndScene()
                 device.Present()
                 Me.Dispose()
@@ -2024,8 +2018,7 @@ Public Class DodgerGame
         z1 = Val(s)
         MinigunBodyMatrix *= Microsoft.DirectX.Matrix.Translation(x1, y1, z1)
 
-        Dim h() As Integer = {1}
-        FileClose(h)
+        FileClose(1)
 
         BulletEReloadTime = MinigunWSpeed(curEMinigunW)
         If MinigunWFolder(curEMinigunW) <> "none" Then
@@ -2083,8 +2076,7 @@ Public Class DodgerGame
         z2 = Val(s)
         MinigunEBodyMatrix *= Microsoft.DirectX.Matrix.Translation(x2, y2, z2)
 
-        Dim h2() As Integer = {1}
-        FileClose(h2)
+        FileClose(1)
     End Sub
 
 End Class
