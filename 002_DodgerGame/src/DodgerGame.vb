@@ -1878,7 +1878,7 @@ Public Class DodgerGame
     <System.STAThread()> _
     Public Shared Sub Main()
         ' Generic initialization
-        Dim f As Object = New DodgerGame
+        Dim f As New DodgerGame
         Try
             f.Show()
             f.InitInput()
