@@ -56,7 +56,7 @@ Public Class DodgerGame
     Dim SSysPosFactor(128, 500) As Microsoft.DirectX.Vector3
     Dim SSysVecFactor(128, 500) As Microsoft.DirectX.Vector3
 #End Region
-    Dim BlockMesh(15) As Microsoft.DirectX.Direct3D.Mesh
+    Dim BlockMesh(numBlocks) As Microsoft.DirectX.Direct3D.Mesh
     Dim blockMats()() As Microsoft.DirectX.Direct3D.Material
     Dim blockTexts()() As Microsoft.DirectX.Direct3D.Texture
 
